@@ -50,7 +50,7 @@ Class Session
                 End Select
                 Send()
             Loop
-        Catch ex As IOException
+        Catch ex As Exception
         Finally
             Pg?.Dispose()
             Client.Dispose()
@@ -144,8 +144,8 @@ Class Session
         While r.BaseStream.Position < d.Length
             names.Add(Encoding.Unicode.GetString(r.ReadBytes(r.ReadByte() * 2)))
             r.ReadByte()
-            Dim type = r.ReadByte(), max = If(type = &H63, r.ReadInt32(), r.ReadUInt16())
-            r.ReadBytes(5)
+            Dim type = r.ReadByte()
+            r.ReadBytes(If(type = &H63, 4, 2) + 5)
             If type <> &H63 AndAlso type <> &HE7 Then Fail("Parameter type " & type & " is not supported here.", 8016, 16) : Return
             Dim n = If(type = &H63, r.ReadInt32(), r.ReadUInt16())
             values.Add(If(n = -1 OrElse n = &HFFFF, DBNull.Value, Encoding.Unicode.GetString(r.ReadBytes(n))))
