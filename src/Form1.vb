@@ -103,6 +103,8 @@ Public Class Form1
             Button1.Enabled = True
         Catch ex As SystemException
             MsgBox("Keine Verbindung zur Datenbank: " & ex.Message.ToString)
+        Finally
+            conn.Close()
         End Try
     End Sub
 
@@ -115,13 +117,14 @@ Public Class Form1
     Private Sub Button3_Click(sender As Object, e As EventArgs) Handles Button3.Click
         Button3.Text = "Lade..."
         Button3.Enabled = False
+        Dim sw As StreamWriter = Nothing
 
         Try
             Dim abl1 As String = MonthCalendar1.SelectionRange.Start.ToString("yyyy-MM-dd")
             Dim abl2 As String = MonthCalendar2.SelectionRange.Start.ToString("yyyy-MM-dd")
 
             Dim fs As System.IO.FileStream = New System.IO.FileStream(Directory.GetCurrentDirectory & "\Export_" & Replace(abl1, ".", "") & "_" & Replace(abl2, ".", "") & ".csv", System.IO.FileMode.Create)
-            Dim sw As StreamWriter = New StreamWriter(fs)
+            sw = New StreamWriter(fs)
             conn = New SqlConnection
             conn.ConnectionString = "server=" & TextBox1.Text & ";user id=" & TextBox2.Text & ";password=" & TextBox3.Text & ";database=" & TextBox4.Text
             conn.Open()
@@ -210,7 +213,7 @@ Public Class Form1
             Dim myArray(myReader2.FieldCount - 1) As Object
             While myReader2.Read()
                 myReader2.GetValues(myArray)
-                sw.WriteLine(String.Join(";", myArray))
+                sw.WriteLine(String.Join(";", myArray.Select(Function(f) If(f.ToString.IndexOfAny({";"c, """"c, ControlChars.Cr, ControlChars.Lf}) < 0, f.ToString, """" & f.ToString.Replace("""", """""") & """"))))
 
             End While
 
@@ -220,6 +223,9 @@ Public Class Form1
             System.Diagnostics.Process.Start(Directory.GetCurrentDirectory & "\Export_" & Replace(abl1, ".", "") & "_" & Replace(abl2, ".", "") & ".csv")
         Catch ex As SystemException
             MsgBox("Keine Verbindung zur Datenbank: " & ex.Message.ToString)
+        Finally
+            If sw IsNot Nothing Then sw.Close()
+            If conn IsNot Nothing Then conn.Close()
         End Try
 
         Button3.Text = "Export Erstellen"
