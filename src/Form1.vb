@@ -92,12 +92,12 @@ Public Class Form1
             conn.Open()
             MsgBox("Verbindung OK. Bitte Mandanten & DB auswählen, danach speichern.")
             ComboBox1.Enabled = True
-            Dim cmd2 As SqlCommand = New SqlCommand("SELECT cName, cDB from tMandant", conn)
-            Dim myReader2 As SqlDataReader
-            myReader2 = cmd2.ExecuteReader
+            Dim cmd As SqlCommand = New SqlCommand("SELECT cName, cDB from tMandant", conn)
+            Dim myReader As SqlDataReader
+            myReader = cmd.ExecuteReader
             ComboBox1.Items.Clear()
-            While myReader2.Read()
-                ComboBox1.Items.Add(myReader2.GetString(0) & "|" & myReader2.GetString(1))
+            While myReader.Read()
+                ComboBox1.Items.Add(myReader.GetString(0) & "|" & myReader.GetString(1))
             End While
             conn.Close()
             Button1.Enabled = True
@@ -129,7 +129,7 @@ Public Class Form1
             conn.ConnectionString = "server=" & TextBox1.Text & ";user id=" & TextBox2.Text & ";password=" & TextBox3.Text & ";database=" & TextBox4.Text
             conn.Open()
 
-            Dim cmd2 As SqlCommand = New SqlCommand("-- Zur richtigen Daten wechseln
+            Dim cmd As SqlCommand = New SqlCommand("-- Zur richtigen Daten wechseln
 
 
             SET NOCOUNT ON;
@@ -204,15 +204,15 @@ Public Class Form1
             DROP TABLE #Bestandsauswertung", conn)
 
             sw.WriteLine("InterneID;Artikelnummer;Artikelbezeichnung;Barcode;EKNetto;Bestand_Start;Bestand_Ende;Differenz")
-            cmd2.CommandTimeout = 0
-            cmd2.Parameters.AddWithValue("@Startdatum", abl1)
-            cmd2.Parameters.AddWithValue("@Enddatum", abl2)
+            cmd.CommandTimeout = 0
+            cmd.Parameters.AddWithValue("@Startdatum", abl1)
+            cmd.Parameters.AddWithValue("@Enddatum", abl2)
 
-            Dim myReader2 As SqlDataReader
-            myReader2 = cmd2.ExecuteReader
-            Dim myArray(myReader2.FieldCount - 1) As Object
-            While myReader2.Read()
-                myReader2.GetValues(myArray)
+            Dim myReader As SqlDataReader
+            myReader = cmd.ExecuteReader
+            Dim myArray(myReader.FieldCount - 1) As Object
+            While myReader.Read()
+                myReader.GetValues(myArray)
                 sw.WriteLine(String.Join(";", myArray.Select(Function(f) If(f.ToString.IndexOfAny({";"c, """"c, ControlChars.Cr, ControlChars.Lf}) < 0, f.ToString, """" & f.ToString.Replace("""", """""") & """"))))
 
             End While
