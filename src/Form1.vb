@@ -102,7 +102,7 @@ Public Class Form1
             conn.Close()
             Button1.Enabled = True
         Catch ex As SystemException
-            MsgBox("Keine Verbindung zur Datenbank: " & ex.Message.ToString)
+            MsgBox("Keine Verbindung zur Datenbank: " & ex.Message)
         Finally
             conn.Close()
         End Try
@@ -222,7 +222,7 @@ Public Class Form1
 
             System.Diagnostics.Process.Start(Directory.GetCurrentDirectory & "\Export_" & Replace(abl1, ".", "") & "_" & Replace(abl2, ".", "") & ".csv")
         Catch ex As SystemException
-            MsgBox("Keine Verbindung zur Datenbank: " & ex.Message.ToString)
+            MsgBox("Keine Verbindung zur Datenbank: " & ex.Message)
         Finally
             If sw IsNot Nothing Then sw.Close()
             If conn IsNot Nothing Then conn.Close()
